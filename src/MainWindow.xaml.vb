@@ -118,18 +118,11 @@ Public Class MainWindow
 
     Private Function LadeCaches(ByVal strfile As String) As List(Of cache)
         Dim xnAttr As Xml.XmlAttribute
-        ' These values are not reset per waypoint. A wpt that lacks a name, type or coordinate
-        ' keeps the value read for the previous waypoint.
         Dim strGCCode As String = ""
-        Dim lon As Single = 0.0
-        Dim lat As Single = 0.0
         Dim gctime As Date = Now
-        Dim gccode As String = ""
         Dim gcavailable As String = ""
         Dim gcarchived As String = ""
-        Dim gcname As String = ""
         Dim gcowner As String = ""
-        Dim gctype As String = ""
         Dim gccontainer As String = ""
         Dim gcdifficulty As String = ""
         Dim gcterrain As String = ""
@@ -159,14 +152,20 @@ Public Class MainWindow
             If Node.Name = "gpx" Then
                 For Each SubNode As XmlNode In Node.ChildNodes
                     If SubNode.Name = "wpt" Then
+                        ' Declared here, so each waypoint starts from an empty code, name and type
+                        ' and zero coordinates.
+                        Dim lon As Single = 0.0
+                        Dim lat As Single = 0.0
+                        Dim gccode As String = ""
+                        Dim gcname As String = ""
+                        Dim gctype As String = ""
                         For Each xnAttr In SubNode.Attributes
                             If xnAttr.Name = "lon" Then
-                                ' CSng parses with the current culture, so the point is turned
-                                ' into a comma first. For example, "52.5" becomes "52,5", which
-                                ' reads as 52.5 under a culture that uses a decimal comma.
-                                lon = CSng(Replace(xnAttr.Value, ".", ","))
+                                ' Val always reads a decimal point, whatever the machine's
+                                ' culture, as GPX writes it. For example, "52.5" reads as 52.5.
+                                lon = Val(xnAttr.Value)
                             ElseIf xnAttr.Name = "lat" Then
-                                lat = CSng(Replace(xnAttr.Value, ".", ","))
+                                lat = Val(xnAttr.Value)
                             End If
                         Next
                         For Each subSubnode In SubNode.ChildNodes
@@ -191,9 +190,9 @@ Public Class MainWindow
                                             Case "groundspeak:container"
                                                 gccontainer = gcItem.innertext
                                             Case "groundspeak:difficulty"
-                                                gcdifficulty = CSng(Replace(gcItem.innertext, ".", ","))
+                                                gcdifficulty = Val(gcItem.innertext)
                                             Case "groundspeak:terrain"
-                                                gcterrain = CSng(Replace(gcItem.innertext, ".", ","))
+                                                gcterrain = Val(gcItem.innertext)
                                             Case "groundspeak:country"
                                                 gccountry = gcItem.innertext
                                             Case "groundspeak:state"
