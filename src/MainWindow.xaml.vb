@@ -66,8 +66,10 @@ Public Class MainWindow
 
     Private Sub LoescheCaches()
         lstCaches.Clear()
-        ' The grid is pointed at the emptied list so it shows no stale rows.
+        ' The grid is pointed at the emptied list and refreshed, since the list raises no change
+        ' of its own, so it shows no stale rows.
         dgvCaches.ItemsSource = lstCaches
+        dgvCaches.Items.Refresh()
         myMap.Children.Clear()
     End Sub
 
