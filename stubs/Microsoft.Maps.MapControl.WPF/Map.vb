@@ -31,11 +31,9 @@ Namespace Microsoft.Maps.MapControl.WPF
     Public Class AerialMode
         Inherits MapMode
 
+        ' The labels flag only matters for drawn imagery, which the stand-in has none of.
         Public Sub New(labels As Boolean)
-            Me.Labels = labels
         End Sub
-
-        Public ReadOnly Property Labels As Boolean
     End Class
 
     Public Class RoadMode
