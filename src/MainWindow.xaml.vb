@@ -120,7 +120,6 @@ Public Class MainWindow
 
     Private Function LadeCaches(ByVal strfile As String) As List(Of cache)
         Dim xnAttr As Xml.XmlAttribute
-        Dim strGCCode As String = ""
         Dim gctime As Date = Now
         Dim gcavailable As String = ""
         Dim gcarchived As String = ""
@@ -136,7 +135,6 @@ Public Class MainWindow
         Dim gclogtext As String = ""
 
         Dim cacheItem As New cache()
-        Dim locItem As New Microsoft.Maps.MapControl.WPF.Location()
         Dim lstLoadCaches As New List(Of cache)
         Dim xdoc As New XmlDocument()
         ' With no resolver, external DTDs and entities referenced by the file are not fetched.
