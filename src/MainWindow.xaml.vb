@@ -113,7 +113,7 @@ Public Class MainWindow
             End Select
             myPin.Location = pinLocation
             ' The tooltip has three lines separated by CR LF: code, name and type.
-            myPin.ToolTip = cacheItem.GCCode + Chr(13) + Chr(10) + cacheItem.GCName + Chr(13) + Chr(10) + cacheItem.GCType
+            myPin.ToolTip = cacheItem.GCCode + vbCrLf + cacheItem.GCName + vbCrLf + cacheItem.GCType
             myMap.Children.Add(myPin)
         Next
     End Sub
