@@ -81,8 +81,8 @@ Public Class MainWindow
             If Not (dgvCaches.CurrentItem Is Nothing) Then
                 Dim cacheDCItem As cache = CType(dgvCaches.CurrentItem, cache)
                 Dim dclocation As New Microsoft.Maps.MapControl.WPF.Location()
-                dclocation.Latitude = CDbl(cacheDCItem.Lat)
-                dclocation.Longitude = CDbl(cacheDCItem.Lon)
+                dclocation.Latitude = cacheDCItem.Lat
+                dclocation.Longitude = cacheDCItem.Lon
                 myMap.Center = dclocation
                 myMap.ZoomLevel = 14
             End If
@@ -92,8 +92,8 @@ Public Class MainWindow
     Private Sub DrawPins(ByVal lstCaches As List(Of cache))
         For Each cacheItem As cache In lstCaches
             Dim pinLocation As New Microsoft.Maps.MapControl.WPF.Location()
-            pinLocation.Latitude = CDbl(cacheItem.Lat)
-            pinLocation.Longitude = CDbl(cacheItem.Lon)
+            pinLocation.Latitude = cacheItem.Lat
+            pinLocation.Longitude = cacheItem.Lon
             Dim myPin As New Pushpin
             ' Matching uses the exact, case-sensitive type text. Any type not listed gets a grey
             ' pin.
